@@ -73,6 +73,8 @@ Module Update_Module
 
 
             Dim resStream As StreamReader = New StreamReader(response.GetResponseStream())
+            resStream.Close()
+            response.Close()
 
 
         Catch ex As Exception
