@@ -63,8 +63,8 @@ Module Update_Module
             Dim response As WebResponse
 
             ' Write the data to the request stream.
-            Using responseStream As Stream = request.GetRequestStream
-                responseStream.Write(byteArray, 0, byteArray.Length)
+            Using requestStream As Stream = request.GetRequestStream
+                requestStream.Write(byteArray, 0, byteArray.Length)
             End Using
 
             ' Get the response.
@@ -72,8 +72,8 @@ Module Update_Module
             response = request.GetResponse()
 
 
-            Dim resStream As StreamReader = New StreamReader(response.GetResponseStream())
-            resStream.Close()
+            Dim responseReader As StreamReader = New StreamReader(response.GetResponseStream())
+            responseReader.Close()
             response.Close()
 
 
