@@ -25,9 +25,6 @@ Module Update_Module
 
         Dim maddress, versionText, myparameter As String
 
-        maddress = ""
-        versionText = ""
-
         maddress = Get_Mac()
         versionText = myversion.ToString
 
